@@ -29,7 +29,15 @@ Public Class Installer
     Private _booUnInstall As Boolean = False
     Private _strServerNameUninstall As String = String.Empty
 
-    Public Const ServerName As String = "https://app-server.example"
+    ''' <summary>
+    ''' Read from the application setting each time, so MIVETIA.exe.config can name another server.
+    ''' </summary>
+    Public Shared ReadOnly Property ServerName As String
+        Get
+            Return MySettings.Default.ServerName
+        End Get
+    End Property
+
     Public Const ShortcutName As String = "worxx"
     Public Const StartMenuFolder As String = "MIVETIA-Software"
     Public Const FileNameWPFApplication As String = "MIVETIA.Worxx.WPFApplication.exe"
@@ -180,7 +188,7 @@ Public Class Installer
 
                     CreateClientConfig()
 
-                Catch ex As OperationCanceledException
+                Catch ex As Exception When TypeOf ex Is OperationCanceledException OrElse objCancelToken.IsCancellationRequested
 
                     Me.CurrentWindow = Installer.CurrentWindowEnum.InstallationAbgebrochen
                     Return

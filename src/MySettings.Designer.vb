@@ -15,4 +15,13 @@ Partial Friend NotInheritable Class MySettings
             Return defaultInstance
         End Get
     End Property
+
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Configuration.DefaultSettingValueAttribute("https://app-server.example")> _
+    Public ReadOnly Property ServerName() As String
+        Get
+            Return CType(Me("ServerName"), String)
+        End Get
+    End Property
 End Class

@@ -68,7 +68,7 @@ Public Class ProgressManager
             DoRefreshProgressPercentage()
             Return
         End If
-        ApiClient.CurrentDispatcher.Invoke(Sub() DoRefreshProgressPercentage())
+        ApiClient.CurrentDispatcher.Invoke(Windows.Threading.DispatcherPriority.Send, New Action(AddressOf DoRefreshProgressPercentage))
     End Sub
 
     ''' <summary>
