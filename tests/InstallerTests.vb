@@ -39,12 +39,20 @@ Public Class InstallerTests
         _objServer.Start()
     End Sub
 
-    Private Shared Sub WaitForOutcome(Installer As Installer)
-        Dim objWatch = Stopwatch.StartNew
-        Do While Installer.CurrentWindow < Installer.CurrentWindowEnum.InstallationErfolgreich
-            Assert.True(objWatch.Elapsed.TotalSeconds < 60, "installation did not end")
-            Thread.Sleep(20)
-        Loop
+    ''' <summary>
+    ''' Install returns at once; this waits until the run reports its outcome.
+    ''' </summary>
+    Private Shared Sub Install(Installer As Installer)
+        Using objEnded As New ManualResetEventSlim
+            Dim objHandler As ComponentModel.PropertyChangedEventHandler =
+                Sub(sender, e)
+                    If e.PropertyName = NameOf(Installer.CurrentWindow) AndAlso Installer.CurrentWindow >= Installer.CurrentWindowEnum.InstallationErfolgreich Then objEnded.Set()
+                End Sub
+            AddHandler Installer.PropertyChanged, objHandler
+            Installer.Install()
+            Assert.True(objEnded.Wait(60000), "installation did not end")
+            RemoveHandler Installer.PropertyChanged, objHandler
+        End Using
     End Sub
 
     Private Function Slot(Index As Integer) As String
@@ -58,8 +66,7 @@ Public Class InstallerTests
         Dim intMaxProgress = 0
         AddHandler objInstaller.ProgressManager.ProgressChanged, Sub() intMaxProgress = Math.Max(intMaxProgress, objInstaller.ProgressManager.ProgressPercentage)
 
-        objInstaller.Install()
-        WaitForOutcome(objInstaller)
+        Install(objInstaller)
 
         Assert.Null(objInstaller.CurrentException)
         Assert.Equal(Installer.CurrentWindowEnum.InstallationErfolgreich, objInstaller.CurrentWindow)
@@ -91,10 +98,11 @@ Public Class InstallerTests
         StartServer(New ServerListingOutside(_strFiles, New Uri(_strServerName).Port))
         Dim objInstaller As New Installer
 
-        objInstaller.Install()
-        WaitForOutcome(objInstaller)
+        Install(objInstaller)
 
         Assert.Equal(Installer.CurrentWindowEnum.InstallationNichtErfolgreich, objInstaller.CurrentWindow)
+        ' Install announces the outcome before it stores the exception.
+        SpinWait.SpinUntil(Function() objInstaller.CurrentException IsNot Nothing, 5000)
         Assert.IsType(Of InvalidDataException)(objInstaller.CurrentException)
         Assert.Empty(Directory.GetFiles(Path.Combine(_strRoot, "config"), "*", SearchOption.AllDirectories))
     End Sub
@@ -107,8 +115,7 @@ Public Class InstallerTests
         Dim objInstaller As New Installer
 
         For intRun = 1 To 2
-            objInstaller.Install()
-            WaitForOutcome(objInstaller)
+            Install(objInstaller)
             Assert.Equal(Installer.CurrentWindowEnum.InstallationErfolgreich, objInstaller.CurrentWindow)
             Assert.Equal(Slot(2), objInstaller.ApplicationRootDirectory)
         Next
@@ -116,19 +123,23 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
-    Public Sub CancelDuringDownloadEndsCancelled()
+    Public Sub CancelDuringDownloadEndsCancelledAndRestartInstalls()
         StartServer()
         Dim objInstaller As New Installer
+        Dim booCancel = True
         AddHandler objInstaller.PropertyChanged,
             Sub(sender, e)
-                If e.PropertyName = NameOf(Installer.Status) AndAlso objInstaller.Status = "Dateien werden heruntergeladen..." Then objInstaller.CancelInstall()
+                If booCancel AndAlso e.PropertyName = NameOf(Installer.Status) AndAlso objInstaller.Status = "Dateien werden heruntergeladen..." Then objInstaller.CancelInstall()
             End Sub
 
-        objInstaller.Install()
-        WaitForOutcome(objInstaller)
+        Install(objInstaller)
 
         Assert.Equal(Installer.CurrentWindowEnum.InstallationAbgebrochen, objInstaller.CurrentWindow)
         Assert.False(File.Exists(Path.Combine(Slot(1), "a.exe")))
+
+        booCancel = False
+        Install(objInstaller)
+        Assert.Equal(Installer.CurrentWindowEnum.InstallationErfolgreich, objInstaller.CurrentWindow)
     End Sub
 
     <Fact>
