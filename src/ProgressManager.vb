@@ -128,7 +128,10 @@ Public Class ProgressManager
                                     If intBytesRead > 0 Then
                                         l.AddRange(Enumerable.Take(Buffer, intBytesRead))
                                         lngBytesToRead -= intBytesRead
-                                        SetBytesReceived(BytesReceived + intBytesRead)
+                                        ' Parallel downloads add to the same count, so the add is locked.
+                                        SyncLock Me
+                                            SetBytesReceived(BytesReceived + intBytesRead)
+                                        End SyncLock
                                         intRetries = 0
                                     Else
                                         ' Empty reads are retried every 100 ms. 601 in a row,
