@@ -41,11 +41,11 @@ Public NotInheritable Class JsonSerializer
             If Not Headers.GetValues(CompressionHeaderInfo).First.Equals(DeflateHeaderValue) Then Throw New JsonSerializerException("Invalid compression header value")
             If Not Headers.Contains(JsonLengthHeaderInfo) Then Throw New JsonSerializerException($"Missing header info: {JsonLengthHeaderInfo}")
 
-            result = CompressionHelper.Decompress(ContentData)
-
             ' jsonlength is the uncompressed byte count, so a body that inflates to a different
-            ' size is rejected before parsing. A non-numeric value makes CInt throw.
+            ' size is rejected before parsing. Inflating stops just past that count, so a longer body
+            ' is not inflated whole. A non-numeric value makes CInt throw.
             Dim Length = CInt(Headers.GetValues(JsonLengthHeaderInfo).First)
+            result = CompressionHelper.Decompress(ContentData, Length)
             If result.Length <> Length Then Throw New JsonSerializerException($"Invalid length of byte array. Expected length is {Length}, current length is {result.Length}")
         Else
             result = ContentData
@@ -61,8 +61,7 @@ Public NotInheritable Class JsonSerializer
     End Function
 
     Private Shared Function GetDataContractJsonSerializerSettings() As DataContractJsonSerializerSettings
-        ' Dates are read in this fixed format. SerializeObject does not pass these settings, so
-        ' written dates use the serializer default.
+        ' Dates are read and written in this fixed format.
         Return New DataContractJsonSerializerSettings With {.DateTimeFormat = New DateTimeFormat("yyyy-MM-dd HH:mm:ss.fff")}
     End Function
 
@@ -94,7 +93,7 @@ Public NotInheritable Class JsonSerializer
     Public Shared Function SerializeObject(Of T)(value As T) As Byte()
         ' Uses the runtime type of value, so derived instances write their own members. A Nothing
         ' value throws here.
-        Dim Serializer As New DataContractJsonSerializer(value.GetType)
+        Dim Serializer As New DataContractJsonSerializer(value.GetType, GetDataContractJsonSerializerSettings)
         Using ms As New MemoryStream
             Serializer.WriteObject(ms, value)
             Return ms.ToArray
@@ -111,9 +110,9 @@ Public NotInheritable Class CompressionHelper
 
     End Sub
 
-    Public Shared Function Decompress(data() As Byte) As Byte()
+    Public Shared Function Decompress(data() As Byte, Optional MaxLength As Integer = Integer.MaxValue) As Byte()
         Using ms As New MemoryStream(data)
-            ' Reads in 1024-byte chunks until Read returns 0.
+            ' Reads in 1024-byte chunks until Read returns 0 or more than MaxLength bytes are read.
             Using ds As New Compression.DeflateStream(ms, Compression.CompressionMode.Decompress, True)
                 Dim l As New List(Of Byte)
                 Dim intBytesRead As Integer
@@ -124,7 +123,7 @@ Public NotInheritable Class CompressionHelper
                         Dim Window = Enumerable.Take(Buffer, intBytesRead)
                         l.AddRange(Window)
                     End If
-                Loop While intBytesRead > 0
+                Loop While intBytesRead > 0 AndAlso l.Count <= MaxLength
                 Decompress = l.ToArray
             End Using
         End Using

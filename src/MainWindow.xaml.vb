@@ -15,9 +15,9 @@ Partial Public Class MainWindow
         Dim strCmdLine As String() = Environment.GetCommandLineArgs()
         ' Element 0 is the executable path, so "-Uninstall" must be the first real argument,
         ' matched case-sensitively. The next argument loses its leading dashes, so "-Uninstall
-        ' -ABC" passes "ABC".
+        ' -ABC" passes "ABC"; without one the host is empty.
         If strCmdLine.Count > 1 AndAlso strCmdLine(1).Equals("-Uninstall") Then
-            _objInstaller = New Installer(strCmdLine(2).TrimStart("-"c))
+            _objInstaller = New Installer(If(strCmdLine.Count > 2, strCmdLine(2).TrimStart("-"c), String.Empty))
         Else
             _objInstaller = New Installer()
         End If

@@ -45,6 +45,19 @@ Public Class DownloadRulesTests
         objWrongLength.Headers.Add("compression", "deflate")
         objWrongLength.Headers.Add("jsonlength", "20")
         Assert.Throws(Of JsonSerializerException)(Function() JsonSerializer.Deserialize(Of ResultBlobContainerSas)(bytes, objWrongLength.Headers))
+
+        ' A megabyte that jsonlength announces as 19 bytes is refused without inflating all of it.
+        Dim objTooLong = New ByteArrayContent(CompressionHelper.Compress(New Byte(1048575) {}))
+        objTooLong.Headers.Add("compression", "deflate")
+        objTooLong.Headers.Add("jsonlength", "19")
+        Dim objException = Assert.Throws(Of JsonSerializerException)(Function() JsonSerializer.Deserialize(Of ResultBlobContainerSas)(objTooLong.ReadAsByteArrayAsync().Result, objTooLong.Headers))
+        Assert.Matches("current length is \d{1,4}$", objException.Message)
+    End Sub
+
+    <Fact>
+    Public Sub SerializedDateIsReadBack()
+        Dim datValue As New DateTime(2026, 12, 15, 10, 30, 45, 123)
+        Assert.Equal(datValue, JsonSerializer.Deserialize(Of DateTime)(JsonSerializer.SerializeObject(datValue), Nothing))
     End Sub
 
     <Fact>
