@@ -13,6 +13,7 @@ Public Class InstallationViewModel
         ' Every state-based property must be listed here, because bindings refresh only when
         ' CurrentWindow changes.
         If e.PropertyName.Equals("CurrentWindow") Then
+            OnPropertyChanged(NameOf(Text))
             OnPropertyChanged(NameOf(InstallationVisibility))
             OnPropertyChanged(NameOf(DeInstallationVisibility))
             OnPropertyChanged(NameOf(InstallationAbbrechenVisibility))

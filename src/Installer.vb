@@ -386,17 +386,20 @@ Public Class Installer
         Dim booCheck As Boolean = False
         ' Requesting initial ownership makes booCheck report whether this call created the mutex.
         ' If it did not, another process holds it, and failing to obtain it within two seconds
-        ' counts as running.
+        ' counts as running. A mutex obtained here is released again, so worxx can take it.
         Dim objMutexWorxx As New Mutex(True, "MIVETIA.Worxx.WPFApplication", booCheck)
 
         If Not booCheck Then
 
             If Not objMutexWorxx.WaitOne(2000) Then
+                objMutexWorxx.Dispose()
                 Return True
             End If
 
         End If
 
+        objMutexWorxx.ReleaseMutex()
+        objMutexWorxx.Dispose()
         Return False
 
     End Function

@@ -81,9 +81,9 @@ Public Class ProgressManager
     End Sub
 
     Private Sub DoRefreshProgressPercentage()
-        ' TotalBytesToReceive must be nonzero before any refresh, or the Double division gives a
-        ' value CInt cannot convert. Example: 512 of 2048 bytes gives 25.
-        If SetProperty(_intProgressPercentage, CInt(100 / TotalBytesToReceive * BytesReceived), NameOf(ProgressPercentage)) Then
+        ' A total of 0 gives 0, since the Double division would give a value CInt cannot convert.
+        ' Example: 512 of 2048 bytes gives 25.
+        If SetProperty(_intProgressPercentage, If(TotalBytesToReceive = 0, 0, CInt(100 / TotalBytesToReceive * BytesReceived)), NameOf(ProgressPercentage)) Then
             OnPropertyChanged(NameOf(ProgressPercentageAnzeige))
             RaiseEvent ProgressChanged(Me, EventArgs.Empty)
         End If
