@@ -325,9 +325,9 @@ Public Class Installer
         Dim objXmlRoot As XmlElement = objDoc.CreateElement("Configuration")
         objDoc.AppendChild(objXmlRoot)
 
-        Dim objXmlSection1 As XmlElement = objDoc.CreateElement("ServerName")
-        objXmlRoot.AppendChild(objXmlSection1)
-        objXmlSection1.InnerText = ServerName
+        Dim objXmlServerName As XmlElement = objDoc.CreateElement("ServerName")
+        objXmlRoot.AppendChild(objXmlServerName)
+        objXmlServerName.InnerText = ServerName
 
         objDoc.Save(IO.Path.Combine(Me.ApplicationRootDirectory, "client.config"))
 
@@ -426,7 +426,7 @@ Public Class Installer
         Me.ProgressManager.IsBusy = True
 
         Dim objBlobContainerSas As ResultBlobContainerSas = Await New ApiClient(ServerName).GetBlobContainerSasUri()
-        Dim dblTotalFileSize As Long = 0
+        Dim lngTotalFileSize As Long = 0
 
         Dim objClientBinFiles As New ClientBinFiles(Me.InstallDirectory)
         Using objHttpClient As New HttpClient
@@ -434,8 +434,8 @@ Public Class Installer
             ' every parallel file download.
             objHttpClient.Timeout = TimeSpan.FromMinutes(5)
             Dim objRequestMessage = New HttpRequestMessage(HttpMethod.Get, objBlobContainerSas.BaseAddress) With {.Content = Nothing}
-            Dim objStream As Byte() = objHttpClient.SendAsync(objRequestMessage).Result.Content.ReadAsByteArrayAsync().Result
-            Dim strAllFiles As String = System.Text.Encoding.UTF8.GetString(objStream)
+            Dim arrFileList As Byte() = objHttpClient.SendAsync(objRequestMessage).Result.Content.ReadAsByteArrayAsync().Result
+            Dim strAllFiles As String = System.Text.Encoding.UTF8.GetString(arrFileList)
 
             Dim lstClientBinFiles = New List(Of String)
             ' Lines are split on CRLF only, so a list using bare LF becomes a single entry. Empty
@@ -453,11 +453,11 @@ Public Class Installer
             ' The third semicolon field of each line is read as the file size. Sizes 1000 and 2500
             ' give 3500. A line with fewer than three fields or a non-numeric size throws and ends
             ' as InstallationNichtErfolgreich.
-            dblTotalFileSize = (From z In arrElements Select CLng(z.Split(";")(2))).Sum
+            lngTotalFileSize = (From z In arrElements Select CLng(z.Split(";")(2))).Sum
 
             Me.Status = "Dateien werden heruntergeladen..."
 
-            Me.ProgressManager.InitializeDownload(dblTotalFileSize)
+            Me.ProgressManager.InitializeDownload(lngTotalFileSize)
 
             Dim lockThis = New Object()
 
@@ -469,11 +469,11 @@ Public Class Installer
                     ' The file name replaces the "[DATEI]" placeholder in the address.
                     Dim strMessageRequest As String = objBlobContainerSas.FullAddress.Replace("[DATEI]", strElement)
 
-                    Using objRequestMessage1 As New HttpRequestMessage(HttpMethod.Get, strMessageRequest) With {.Content = Nothing}
-                        Using objResponseMessage = objHttpClient.SendAsync(objRequestMessage1, HttpCompletionOption.ResponseHeadersRead).Result
-                            Dim objFileStream As Byte() = Me.ProgressManager.ReadAsByteArrayAsync(objResponseMessage).Result
+                    Using objFileRequestMessage As New HttpRequestMessage(HttpMethod.Get, strMessageRequest) With {.Content = Nothing}
+                        Using objResponseMessage = objHttpClient.SendAsync(objFileRequestMessage, HttpCompletionOption.ResponseHeadersRead).Result
+                            Dim arrFileContent As Byte() = Me.ProgressManager.ReadAsByteArrayAsync(objResponseMessage).Result
                             SyncLock lockThis
-                                objClientBinFiles.AddFile(strElement, objFileStream)
+                                objClientBinFiles.AddFile(strElement, arrFileContent)
                             End SyncLock
                         End Using
                     End Using
