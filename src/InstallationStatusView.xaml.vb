@@ -18,7 +18,7 @@ Public Class InstallationStatusView
 	Private Sub WorxxStartenButton_Click(sender As Object, e As RoutedEventArgs)
 		' The window closes only after Process.Start returns. If starting the executable throws,
 		' the window stays open.
-		Process.Start(IO.Path.Combine(_objInstallationStatusViewModel.Installer.ApplicationRootDirectory, "MIVETIA.Worxx.WPFApplication.exe"))
+		Process.Start(IO.Path.Combine(_objInstallationStatusViewModel.Installer.ApplicationRootDirectory, Installer.FileNameWPFApplication))
 		_objInstallationStatusViewModel.CloseWindow()
 	End Sub
 

@@ -43,12 +43,12 @@ Partial Public Class MainWindow
     Private Sub SetCurrentWindow()
         OnPropertyChanged("InstallationViewModel")
         OnPropertyChanged("InstallationStatusViewModel")
-        ' Steps 0 to 3 show the installation view and steps 4 to 8 the status view. Any other
-        ' value leaves the previous view model in place.
+        ' Steps Installation to DeinstallationLaeuft show the installation view and the outcomes
+        ' the status view. Any other value leaves the previous view model in place.
         Select Case _objInstaller.CurrentWindow
-            Case 0 To 3
+            Case Installer.CurrentWindowEnum.Installation To Installer.CurrentWindowEnum.DeinstallationLaeuft
                 ActiveViewModel = _objInstallationViewModel
-            Case 4 To 8
+            Case Installer.CurrentWindowEnum.InstallationErfolgreich To Installer.CurrentWindowEnum.DeinstallationNichtErfolgreich
                 ActiveViewModel = _objInstallationStatusViewModel
         End Select
         ' The ActiveViewModel setter raises no notification, so this call is what updates the
