@@ -27,13 +27,13 @@ Public Class ClientBinFiles
     Private Sub CopyFiles(SourceDirectory As String, TargetDirectory As String)
         If Not Directory.Exists(TargetDirectory) Then Directory.CreateDirectory(TargetDirectory)
 
-        Dim FileInfo = New DirectoryInfo(SourceDirectory)
-        For Each FileInfoItem As FileInfo In FileInfo.GetFiles.ToList
+        Dim SourceDirectoryInfo = New DirectoryInfo(SourceDirectory)
+        For Each FileInfoItem As FileInfo In SourceDirectoryInfo.GetFiles
             ' Existing target files are overwritten. Target files missing from the source are left
             ' in place.
             File.Copy(FileInfoItem.FullName, Path.Combine(TargetDirectory, FileInfoItem.Name), True)
         Next
-        For Each SubDirectoryInfoItem In FileInfo.GetDirectories
+        For Each SubDirectoryInfoItem In SourceDirectoryInfo.GetDirectories
             ' Recurses so nested folders keep their relative paths.
             CopyFiles(SubDirectoryInfoItem.FullName, Path.Combine(TargetDirectory, SubDirectoryInfoItem.Name))
         Next

@@ -53,10 +53,7 @@ Public NotInheritable Class JsonSerializer
 
         Dim Serializer = New DataContractJsonSerializer(GetType(T), GetDataContractJsonSerializerSettings)
         Using ms As New MemoryStream(result)
-            Dim sw = Stopwatch.StartNew
-            Dim obj = CType(Serializer.ReadObject(ms), T)
-            sw.Stop()
-            Deserialize = obj
+            Deserialize = CType(Serializer.ReadObject(ms), T)
         End Using
     End Function
 
@@ -120,8 +117,7 @@ Public NotInheritable Class CompressionHelper
                 Do
                     intBytesRead = ds.Read(Buffer, 0, Buffer.Length)
                     If intBytesRead > 0 Then
-                        Dim Window = Enumerable.Take(Buffer, intBytesRead)
-                        l.AddRange(Window)
+                        l.AddRange(Enumerable.Take(Buffer, intBytesRead))
                     End If
                 Loop While intBytesRead > 0 AndAlso l.Count <= MaxLength
                 Decompress = l.ToArray
